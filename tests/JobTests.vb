@@ -55,17 +55,15 @@ Public Class JobTests
                                   Threading.Thread.Sleep(50)
                               Loop
                           End Sub
+            program.StandardInput.AutoFlush = True
             waitFor("then press Enter")
             program.StandardInput.Write(hostsPath & vbLf)
-            program.StandardInput.Flush()
             waitFor("milliseconds :")
             program.StandardInput.Write("1000" & vbLf)
-            program.StandardInput.Flush()
             For Each line As String In expected
                 waitFor(line)
             Next
             program.StandardInput.Write("x")
-            program.StandardInput.Flush()
             Assert.True(program.WaitForExit(60000))
             reader.Wait()
             Assert.Equal(0, program.ExitCode)
