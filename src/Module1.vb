@@ -23,8 +23,10 @@ Module Module1
         sHostsFile = Console.ReadLine
         ' A dragged path containing spaces arrives wrapped in quotes.
         sHostsFile = sHostsFile.Replace(ControlChars.Quote, "")
-        Console.Write("Insert timeout in milliseconds :")
-        iTimeOut = Console.ReadLine
+        ' Asks again until the timeout is a whole number of milliseconds, not negative.
+        Do
+            Console.Write("Insert timeout in milliseconds :")
+        Loop Until Integer.TryParse(Console.ReadLine, iTimeOut) AndAlso iTimeOut >= 0
         Console.ForegroundColor = ConsoleColor.Red
         Console.Write("Red=Dead        ")
         Console.ForegroundColor = ConsoleColor.Green
@@ -41,8 +43,9 @@ Module Module1
                 Do While reader.Peek <> -1
                     rArr.Add(reader.ReadLine())
                 Loop
+                ' Blank lines name no host; Ping throws for an empty name.
                 For Each strLine In rArr
-                    MyHosts.Add(strLine.ToString)
+                    If strLine <> "" Then MyHosts.Add(strLine.ToString)
                 Next
                 reader.Close()
                 reader.Dispose()

@@ -8,8 +8,8 @@ Public Class JobTests
         Dim folder = Path.Combine(Path.GetTempPath(), "asyncping hosts " & Guid.NewGuid().ToString())
         Directory.CreateDirectory(folder)
         Dim hostsFile = Path.Combine(folder, "hosts.txt")
-        File.WriteAllLines(hostsFile, {"127.0.0.1", "localhost", "no-such-host.invalid"})
-        ' A dragged path arrives wrapped in quotes.
+        ' A blank line names no host; a dragged path arrives wrapped in quotes.
+        File.WriteAllLines(hostsFile, {"127.0.0.1", "", "localhost", "no-such-host.invalid"})
         Dim output = RunProgram(ControlChars.Quote & hostsFile & ControlChars.Quote,
                                 "127.0.0.1" & vbCrLf, "localhost" & vbCrLf, "no-such-host.invalid" & vbCrLf)
         Directory.Delete(folder, True)
@@ -59,7 +59,8 @@ Public Class JobTests
             waitFor("then press Enter")
             program.StandardInput.Write(hostsPath & vbLf)
             waitFor("milliseconds :")
-            program.StandardInput.Write("1000" & vbLf)
+            ' No value and a negative one are asked for again.
+            program.StandardInput.Write(vbLf & "-1" & vbLf & "1000" & vbLf)
             For Each line As String In expected
                 waitFor(line)
             Next
