@@ -12,10 +12,10 @@ Module Module1
         Console.Title = "Developed by www.toolsite.example"
         Dim MyHosts As New List(Of String)
         ' Upper bound 20 gives a 21-byte payload.
-        Dim AData As Byte() = New Byte(20) {0, 10, 20, 30, 40, 50, 60, 70, 80, 90, 100, 110, 120, 130, 140, 150, 160, 170, 180, 190, 200}
+        Dim PingBuffer As Byte() = New Byte(20) {0, 10, 20, 30, 40, 50, 60, 70, 80, 90, 100, 110, 120, 130, 140, 150, 160, 170, 180, 190, 200}
         Dim sHostsFile As String
         Dim iTimeOut As Integer
-        Dim Ap As Ping = Nothing
+        Dim MyPing As Ping = Nothing
         Console.ForegroundColor = ConsoleColor.Yellow
         Console.WriteLine("Visit wwww.toolsite.example to find free administrator tools")
         Console.ForegroundColor = ConsoleColor.White
@@ -39,12 +39,12 @@ Module Module1
                 Dim reader As StreamReader
                 strFile = sHostsFile
                 reader = New StreamReader(strFile)
-                Dim rArr As ArrayList = New ArrayList()
+                Dim FileLines As ArrayList = New ArrayList()
                 Do While reader.Peek <> -1
-                    rArr.Add(reader.ReadLine())
+                    FileLines.Add(reader.ReadLine())
                 Loop
                 ' Blank lines name no host; Ping throws for an empty name.
-                For Each strLine In rArr
+                For Each strLine In FileLines
                     If strLine <> "" Then MyHosts.Add(strLine.ToString)
                 Next
                 reader.Close()
@@ -57,11 +57,11 @@ Module Module1
 
 
         For Each MyHost As String In MyHosts
-            Ap = New Ping
-            AddHandler Ap.PingCompleted, AddressOf PingResult
+            MyPing = New Ping
+            AddHandler MyPing.PingCompleted, AddressOf PingResult
             ' SendAsync returns at once, so all hosts are pinged together; the host name is passed
             ' as user state so the callback knows which host replied.
-            Ap.SendAsync(MyHost, iTimeOut, AData, MyHost)
+            MyPing.SendAsync(MyHost, iTimeOut, PingBuffer, MyHost)
         Next
         Console.WriteLine("")
         ' Keeps Main running so asynchronous replies can still print.
@@ -86,10 +86,10 @@ Module Module1
         End SyncLock
 
         ' Each Ping is created per host and released in its own callback after it completes.
-        Dim mp As Ping = DirectCast(sender, Ping)
-        RemoveHandler mp.PingCompleted, AddressOf PingResult
-        mp.Dispose()
-        mp = Nothing
+        Dim CompletedPing As Ping = DirectCast(sender, Ping)
+        RemoveHandler CompletedPing.PingCompleted, AddressOf PingResult
+        CompletedPing.Dispose()
+        CompletedPing = Nothing
 
     End Sub
 
