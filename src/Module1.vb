@@ -35,17 +35,16 @@ Module Module1
         ' If the file is missing, the list stays empty and nothing is pinged.
         If File.Exists(sHostsFile) Then
             Try
-                Dim strFile, strLine As String
+                Dim strLine As String
                 Dim reader As StreamReader
-                strFile = sHostsFile
-                reader = New StreamReader(strFile)
+                reader = New StreamReader(sHostsFile)
                 Dim FileLines As ArrayList = New ArrayList()
                 Do While reader.Peek <> -1
                     FileLines.Add(reader.ReadLine())
                 Loop
                 ' Blank lines name no host; Ping throws for an empty name.
                 For Each strLine In FileLines
-                    If strLine <> "" Then MyHosts.Add(strLine.ToString)
+                    If strLine <> "" Then MyHosts.Add(strLine)
                 Next
                 reader.Close()
                 reader.Dispose()
@@ -89,7 +88,6 @@ Module Module1
         Dim CompletedPing As Ping = DirectCast(sender, Ping)
         RemoveHandler CompletedPing.PingCompleted, AddressOf PingResult
         CompletedPing.Dispose()
-        CompletedPing = Nothing
 
     End Sub
 
