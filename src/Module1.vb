@@ -74,7 +74,7 @@ Module Module1
                 Console.ForegroundColor = ConsoleColor.Red
                 Console.WriteLine(e.UserState.ToString)
             Else
-                If e.Reply.Status.ToString.Contains("Success") Then 'Reached successfully
+                If e.Reply.Status = IPStatus.Success Then 'Reached successfully
                     Console.ForegroundColor = ConsoleColor.Green
                     Console.WriteLine(e.UserState.ToString) 'Hosts Name
                 Else
